@@ -37,11 +37,12 @@ Public Class GatewayStub
             Return Refuse(400, "the body is not a JSON object")
         End Try
         Dim value As Object = Nothing
-        For Each field As String In {"recipients", "body", "sender"}
+        message.TryGetValue("recipients", value)
+        Dim recipients As IList = TryCast(value, IList)
+        If recipients Is Nothing OrElse recipients.Count = 0 Then Return Refuse(400, "recipients is missing")
+        For Each field As String In {"body", "sender"}
             If Not message.TryGetValue(field, value) OrElse value Is Nothing OrElse value.ToString = "" Then Return Refuse(400, field & " is missing")
         Next
-        Dim recipients As IList = TryCast(message("recipients"), IList)
-        If recipients Is Nothing OrElse recipients.Count = 0 Then Return Refuse(400, "recipients is missing")
         For Each recipient As Object In recipients
             If Not Text.RegularExpressions.Regex.IsMatch(CStr(recipient), "^[0-9]+$") Then Return Refuse(400, "recipient " & CStr(recipient) & " is not a mobile number")
         Next
