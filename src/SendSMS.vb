@@ -413,9 +413,15 @@ Public Class SendSMS
     <MTAThread()> _
     <System.Diagnostics.DebuggerNonUserCode()> _
     Shared Sub Main()
-        ' Calls OnDebug instead of ServiceBase.Run. Sleep(-1) keeps the process alive because the
-        ' timer fires on background threads.
+        ' Windows' service control manager starts the service through ServiceBase.Run. A start from
+        ' a console, or on Mono elsewhere (no service control manager, and UserInteractive is always
+        ' False), calls OnDebug, and Sleep(-1) keeps the process alive because the timer fires on
+        ' background threads.
         Dim service As New SendSMS
+        If Not Environment.UserInteractive AndAlso Environment.OSVersion.Platform = PlatformID.Win32NT Then
+            ServiceBase.Run(service)
+            Return
+        End If
         service.OnDebug()
         System.Threading.Thread.Sleep(-1)
     End Sub

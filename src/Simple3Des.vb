@@ -26,6 +26,7 @@ Public NotInheritable Class Simple3Des
         Dim keyBytes() As Byte = _
             System.Text.Encoding.Unicode.GetBytes(key)
         Dim hash() As Byte = sha1.ComputeHash(keyBytes)
+        sha1.Dispose()
 
         ' Truncate or pad the hash.  
         ReDim Preserve hash(length - 1)
@@ -51,14 +52,15 @@ Public NotInheritable Class Simple3Des
         ' Create the stream.  
         Dim ms As New System.IO.MemoryStream
         ' Create the encoder to write to the stream.  
-        Dim encStream As New CryptoStream(ms, _
-            TripleDes.CreateEncryptor(), _
+        Using encryptor As ICryptoTransform = TripleDes.CreateEncryptor(), encStream As New CryptoStream(ms, _
+            encryptor, _
             System.Security.Cryptography.CryptoStreamMode.Write)
 
-        ' Use the crypto stream to write the byte array to the stream.
-        encStream.Write(plaintextBytes, 0, plaintextBytes.Length)
-        ' This writes the padded final block. Without it, ms.ToArray would miss the last block.
-        encStream.FlushFinalBlock()
+            ' Use the crypto stream to write the byte array to the stream.
+            encStream.Write(plaintextBytes, 0, plaintextBytes.Length)
+            ' This writes the padded final block. Without it, ms.ToArray would miss the last block.
+            encStream.FlushFinalBlock()
+        End Using
 
         ' Convert the encrypted stream to a printable string.
         Return Convert.ToBase64String(ms.ToArray)
@@ -77,13 +79,14 @@ Public NotInheritable Class Simple3Des
         ' Create the stream.  
         Dim ms As New System.IO.MemoryStream
         ' Create the decoder to write to the stream.  
-        Dim decStream As New CryptoStream(ms, _
-            TripleDes.CreateDecryptor(), _
+        Using decryptor As ICryptoTransform = TripleDes.CreateDecryptor(), decStream As New CryptoStream(ms, _
+            decryptor, _
             System.Security.Cryptography.CryptoStreamMode.Write)
 
-        ' Use the crypto stream to write the byte array to the stream.  
-        decStream.Write(encryptedBytes, 0, encryptedBytes.Length)
-        decStream.FlushFinalBlock()
+            ' Use the crypto stream to write the byte array to the stream.  
+            decStream.Write(encryptedBytes, 0, encryptedBytes.Length)
+            decStream.FlushFinalBlock()
+        End Using
 
         ' Convert the plaintext stream to a string.  
         Return System.Text.Encoding.Unicode.GetString( _
