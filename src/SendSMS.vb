@@ -92,7 +92,7 @@ Public Class SendSMS
     Public Sub GenerateConnectionString()
 
         Dim sFileName As String
-        sFileName = Application.StartupPath.ToString
+        sFileName = Application.StartupPath
         ' Adds the backslash only when it is missing, so the folder and file name join with
         ' exactly one.
         If Right(sFileName, 1) <> "\" Then sFileName = sFileName & "\"
