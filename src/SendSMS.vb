@@ -113,11 +113,9 @@ Public Class SendSMS
     ''' Base64 reaches the caller.
     ''' </summary>
     Public Function DecodeString(ByVal TextToDecode As String, ByVal Pass As String) As String
-        Dim sres As String
         Dim otd As New Simple3Des(Pass)
         Try
-            sres = otd.DecryptData(TextToDecode)
-            Return sres
+            Return otd.DecryptData(TextToDecode)
         Catch ex As Security.Cryptography.CryptographicException
             ErrorLog(ex.ToString, "", "", "DecodeString", "PublicVar")
             Return ""
@@ -297,9 +295,7 @@ Public Class SendSMS
 
         Dim fileWriter As System.IO.TextWriter = Nothing
         Try
-            Dim strLog As String = ""
-
-            strLog = "==================================================================================================="
+            Dim strLog As String = "==================================================================================================="
             strLog &= vbCrLf & "Error Number: " & ErrNum
             strLog &= vbCrLf & "Error Description: " & ErrDesc
             strLog &= vbCrLf & "Error Line: " & ErrLine
